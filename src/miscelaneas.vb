@@ -46,6 +46,7 @@ Public Module Miscelaneas
             For Each Column In SLst.Columns
                 book.CurrentWorksheet.AddNextCell(Column.text)
             Next
+            book.CurrentWorksheet.GoToNextRow()
             For Each item As ListViewItem In SLst.Items
                 For Each SubItem In item.SubItems
                     book.CurrentWorksheet.AddNextCell(SubItem.text)
