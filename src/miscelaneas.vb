@@ -210,9 +210,8 @@ Public Module Miscelaneas
                         Dim S = str.ReadToEnd()
                         str.Close()
                         If RD Then
-                            ' Splitting on CR alone leaves the LF of CRLF at the start of each
-                            ' following line. It is trimmed further down.
-                            Dim Linhas = S.Split(vbCr)
+                            ' Splits at CRLF, CR or LF, so each line is compared without its break.
+                            Dim Linhas = S.Split({vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
                             ' With RD, duplicates are checked only against earlier lines of this
                             ' same file.
                             Dim PreL As New List(Of String)
@@ -232,7 +231,7 @@ Public Module Miscelaneas
                             Next
                             Pre.AddRange(PreL)
                         Else
-                            Pre.AddRange(S.Split(vbCr))
+                            Pre.AddRange(S.Split({vbCrLf, vbCr, vbLf}, StringSplitOptions.None))
                         End If
                     End If
                 Next
