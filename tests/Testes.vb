@@ -8,7 +8,8 @@ Public Class Testes
     ''' </summary>
     Private Function Responder(Janela As String, Optional Texto As String = Nothing) As Process
         Dim P = Process.Start(New ProcessStartInfo("bash", "-s") With {.UseShellExecute = False, .RedirectStandardInput = True})
-        P.StandardInput.Write($"w=$(timeout 20 xdotool search --sync --onlyvisible --name '^{Janela}$' | head -1); [ -n ""$w"" ] || exit 1
+        ' The search is repeated, since xdotool stops when a window goes away while it looks at it.
+        P.StandardInput.Write($"for i in $(seq 100); do w=$(xdotool search --onlyvisible --name '^{Janela}$' 2>/dev/null | head -1); [ -n ""$w"" ] && break; sleep 0.2; done; [ -n ""$w"" ] || exit 1
 sleep 0.5; xdotool windowfocus --sync $w
 {If(Texto Is Nothing, "xdotool key Escape", $"xdotool key ctrl+a; xdotool type '{Texto}'; xdotool key Return")}")
         P.StandardInput.Close()
@@ -34,7 +35,7 @@ sleep 0.5; xdotool windowfocus --sync $w
         Aguardar(P)
         Assert.Equal(String.Join(Environment.NewLine, "Nome,Idade,Cidade", "Ana,,Porto", "Rui,41,Rio Grande"), File.ReadAllText($"{Pasta}/lista.csv"))
 
-        ' O texto da caixa de mensagem é lido do formulário aberto, no campo em que o Mono o guarda.
+        ' The message box's text is read from the open form, in the field where Mono keeps it.
         Dim Mensagem As Object = Nothing
         Dim Leitor As New Threading.Thread(Sub()
                                                For Espera = 1 To 200

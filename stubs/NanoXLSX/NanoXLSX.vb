@@ -54,8 +54,8 @@ Public Class Workbook
             Colunas = Math.Max(Colunas, Indice)
             UltimaLinha = Math.Max(UltimaLinha, CInt(Endereco.Substring(Letra.Length)))
         Next
-        ' MiniExcel põe as chaves da primeira linha nas colunas, em ordem, então cada linha leva
-        ' todas as colunas, de "A" à última; as células que faltam ficam Nothing.
+        ' MiniExcel puts the keys of the first row into the columns in order, so every row holds
+        ' every column from "A" to the last one, and a missing cell is Nothing.
         Dim Linhas As New List(Of Dictionary(Of String, Object))
         For L = 1 To UltimaLinha
             Dim Linha As New Dictionary(Of String, Object)
