@@ -4,7 +4,8 @@ Imports System.Text
 Imports NanoXLSX
 Public Module Miscelaneas
     ''' <summary>
-    ''' Arguments reach the worker threads through these module fields, which are set before Start.
+    ''' Module fields that the calls set. Each worker thread gets its own arguments as parameters,
+    ''' so a second call does not change what an earlier one writes.
     ''' </summary>
     Dim SLst As New ListView
     Dim NomePdr As String
@@ -19,7 +20,7 @@ Public Module Miscelaneas
         Try
             NomePdr = NomePadrão
             SLst = SeguidoresLst
-            Dim TTD As New Thread(AddressOf SalvarExT)
+            Dim TTD As New Thread(Sub() SalvarExT(SeguidoresLst, NomePadrão))
             ' File dialogs need a single-threaded apartment, so the dialog runs on its own STA
             ' thread.
             TTD.SetApartmentState(ApartmentState.STA)
@@ -34,7 +35,7 @@ Public Module Miscelaneas
             Return False
         End Try
     End Function
-    Private Sub SalvarExT()
+    Private Sub SalvarExT(SLst As ListView, NomePdr As String)
         Dim Salvar = New SaveFileDialog()
         Salvar.FileName = NomePdr
         Salvar.Filter = "*.Xlsx|*.Xlsx"
@@ -53,7 +54,11 @@ Public Module Miscelaneas
                 Next
                 book.CurrentWorksheet.GoToNextRow()
             Next
-            book.SaveAs(Salvar.FileName)
+            Try
+                book.SaveAs(Salvar.FileName)
+            Catch ex As Exception
+                MsgBox($"Erro ao salvar: {ex.Message}")
+            End Try
         End If
     End Sub
     ''' <summary>
@@ -67,11 +72,11 @@ Public Module Miscelaneas
             NomePdr = NomePadrão
             ' An empty list shows a message and returns False without opening a dialog.
             If SeguidoresLst.Items.Count > 0 Then
-                SB = New StringBuilder
+                Dim SB As New StringBuilder
                 Dim Linha = ""
                 If Cabeçalho Then
                     For Each Column In SeguidoresLst.Columns
-                        Linha += Column.text.replace(vbCrLf, " ") + ","
+                        Linha += CampoCSV(Column.text) + ","
                     Next
                     If Linha.EndsWith(",") Then
                         Linha = Linha.Remove(Linha.Length - 1)
@@ -87,7 +92,7 @@ Public Module Miscelaneas
                         If SubItem.text.trim = String.Empty Then
                             Linha &= ","
                         Else
-                            Linha += SubItem.text.replace(vbCrLf, " ") + ","
+                            Linha += CampoCSV(SubItem.text) + ","
                         End If
                     Next
                     ' Drops the trailing separator. For example, "a,b," becomes "a,b".
@@ -98,7 +103,7 @@ Public Module Miscelaneas
                     SB.AppendLine()
                 Next
                 Try
-                    Dim TTD As New Thread(AddressOf SalvarCSVT)
+                    Dim TTD As New Thread(Sub() SalvarCSVT(SB, NomePadrão))
                     TTD.SetApartmentState(ApartmentState.STA)
                     TTD.Start()
                     If Join Then
@@ -118,18 +123,33 @@ Public Module Miscelaneas
             Return False
         End Try
     End Function
-    Private Sub SalvarCSVT()
+    Private Sub SalvarCSVT(SB As StringBuilder, NomePdr As String)
         Dim Salvar = New SaveFileDialog()
         Salvar.FileName = NomePdr
         Salvar.Filter = "*.txt;*.csv|*.txt;*.csv"
         If Salvar.ShowDialog() = DialogResult.OK Then
-            Dim str = New StreamWriter(Salvar.FileName)
-            ' TrimEnd drops the line break left by the last AppendLine.
-            str.Write(SB.ToString.TrimEnd())
-            str.Close()
-            str.Dispose()
+            Try
+                Dim str = New StreamWriter(Salvar.FileName)
+                ' TrimEnd drops the line break left by the last AppendLine.
+                str.Write(SB.ToString.TrimEnd())
+                str.Close()
+                str.Dispose()
+            Catch ex As Exception
+                MsgBox($"Erro ao salvar: {ex.Message}")
+            End Try
         End If
     End Sub
+    ''' <summary>
+    ''' Valor de uma célula do CSV: quebras de linha viram espaço, e um valor com vírgula ou aspas
+    ''' vai entre aspas, com as aspas dobradas
+    ''' </summary>
+    Private Function CampoCSV(Texto As String) As String
+        Texto = Texto.Replace(vbCrLf, " ").Replace(vbCr, " ").Replace(vbLf, " ")
+        If Texto.Contains(",") Or Texto.Contains("""") Then
+            Texto = """" & Texto.Replace("""", """""") & """"
+        End If
+        Return Texto
+    End Function
     Dim Import() As String
     Dim RD As Boolean
     Dim Filtros As String
@@ -166,26 +186,26 @@ Public Module Miscelaneas
             If Salvar.ShowDialog() = DialogResult.OK Then
                 For Each FS In Salvar.FileNames
                     If FS.ToLower.EndsWith(".xlsx") Then
-                        Dim FRs As New FileStream(FS, FileMode.Open)
+                        Dim FRs As New MemoryStream(File.ReadAllBytes(FS))
                         Dim XLSXL As New NanoXLSX.LowLevel.XlsxReader(FRs)
                         XLSXL.Read()
                         Dim WBs As NanoXLSX.Workbook = XLSXL.GetWorkbook()
                         Dim StartRow As Integer = 1
                         Dim WSs As Worksheet = WBs.Worksheets(0)
                         Dim ColumnSelect() As String = {"A", "B", "C", "D", "E", "F", "G", "H", "I"}
-                        ' The stream can close here because Read has already loaded the workbook
-                        ' into memory.
+                        ' The file was read whole into memory above, so it is not left open when
+                        ' Read throws.
                         FRs.Close()
                         Do
                             Dim linha As String = ""
                             For CIndex = 0 To 8
                                 Try
-                                    ' A missing cell throws and is skipped, so it adds neither a
-                                    ' value nor a separator.
+                                    ' A missing cell throws and is skipped. The next value gets its
+                                    ' separators too, so it keeps its column.
                                     Dim cell As NanoXLSX.Cell = WSs.Cells($"{ColumnSelect(CIndex)}{StartRow}")
                                     ' Commas inside a value become ";" so they do not split the
                                     ' line into extra fields.
-                                    linha &= $"{If(linha.Length > 0, ",", "")}{CObj(cell.Value).ToString.Replace(",", ";")}"
+                                    linha &= $"{New String(","c, CIndex - linha.Count(Function(Car) Car = ","c))}{CObj(cell.Value).ToString.Replace(",", ";")}"
                                 Catch ex As Exception
                                     Debug.WriteLine(ex)
                                 End Try
