@@ -4,13 +4,6 @@ Imports System.Text
 Imports NanoXLSX
 Public Module Miscelaneas
     ''' <summary>
-    ''' Module fields that the calls set. Each worker thread gets its own arguments as parameters,
-    ''' so a second call does not change what an earlier one writes.
-    ''' </summary>
-    Dim SLst As New ListView
-    Dim NomePdr As String
-    Dim SB As New StringBuilder
-    ''' <summary>
     ''' Salva um Listview para um arquivo
     ''' </summary>
     ''' <param name="SeguidoresLst">Lista a ser exportada</param>
@@ -18,8 +11,6 @@ Public Module Miscelaneas
     ''' <param name="Join">Será aguardado até que seja finalizada a tarefa?</param><returns></returns>
     Public Function SalvarEx(ByVal SeguidoresLst As ListView, Optional Join As Boolean = False, Optional NomePadrão As String = "") As Boolean
         Try
-            NomePdr = NomePadrão
-            SLst = SeguidoresLst
             Dim TTD As New Thread(Sub() SalvarExT(SeguidoresLst, NomePadrão))
             ' File dialogs need a single-threaded apartment, so the dialog runs on its own STA
             ' thread.
@@ -69,7 +60,6 @@ Public Module Miscelaneas
     ''' <param name="Join">Será aguardado até que seja finalizada a tarefa?</param><returns></returns>
     Public Function SalvarCSV(ByVal SeguidoresLst As ListView, Optional Cabeçalho As Boolean = False, Optional Join As Boolean = False, Optional NomePadrão As String = "") As Boolean
         Try
-            NomePdr = NomePadrão
             ' An empty list shows a message and returns False without opening a dialog.
             If SeguidoresLst.Items.Count > 0 Then
                 Dim SB As New StringBuilder
