@@ -171,12 +171,12 @@ Public Module Miscelaneas
     End Function
     Private Sub ImportarCSVT()
         Try
-            Dim Salvar = New OpenFileDialog() With {.Filter = Filtros, .Multiselect = True}
+            Dim Abrir = New OpenFileDialog() With {.Filter = Filtros, .Multiselect = True}
             Dim Pre As New List(Of String)
-            If Salvar.ShowDialog() = DialogResult.OK Then
-                For Each FS In Salvar.FileNames
-                    If FS.ToLower.EndsWith(".xlsx") Then
-                        Dim FRs As New MemoryStream(File.ReadAllBytes(FS))
+            If Abrir.ShowDialog() = DialogResult.OK Then
+                For Each Arquivo In Abrir.FileNames
+                    If Arquivo.ToLower.EndsWith(".xlsx") Then
+                        Dim FRs As New MemoryStream(File.ReadAllBytes(Arquivo))
                         Dim XLSXL As New NanoXLSX.LowLevel.XlsxReader(FRs)
                         XLSXL.Read()
                         Dim WBs As NanoXLSX.Workbook = XLSXL.GetWorkbook()
@@ -216,7 +216,7 @@ Public Module Miscelaneas
                             StartRow += 1
                         Loop
                     Else
-                        Dim str = New StreamReader(FS)
+                        Dim str = New StreamReader(Arquivo)
                         Dim S = str.ReadToEnd()
                         str.Close()
                         If RD Then
