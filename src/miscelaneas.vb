@@ -246,11 +246,11 @@ Public Module Miscelaneas
                     End If
                 Next
                 Import = Pre.ToArray
-                Dim intent = 0
+                Dim Indice = 0
                 For Each L In Import
                     ' Trims each line in place. Empty lines are kept.
-                    Import(intent) = L.TrimEnd.TrimStart
-                    intent += 1
+                    Import(Indice) = L.TrimEnd.TrimStart
+                    Indice += 1
                 Next
             End If
         Catch ex As Exception
