@@ -155,7 +155,7 @@ Public Module Miscelaneas
         ' Split of an empty string gives a one-element array holding "", so a cancelled dialog
         ' returns {""}, not an empty array.
         Import = Split("", "|")
-        Dim TTD As New Thread(AddressOf ImportarCSVT)
+        Dim TTD As New Thread(AddressOf ImportarArquivosT)
         TTD.SetApartmentState(ApartmentState.STA)
         TTD.Start()
         ' Always waits, so this call blocks until the dialog closes and the files are read.
@@ -169,7 +169,7 @@ Public Module Miscelaneas
         End If
         Return Import
     End Function
-    Private Sub ImportarCSVT()
+    Private Sub ImportarArquivosT()
         Try
             Dim Abrir = New OpenFileDialog() With {.Filter = Filtros, .Multiselect = True}
             Dim Pre As New List(Of String)
