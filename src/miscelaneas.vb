@@ -195,7 +195,7 @@ Public Module Miscelaneas
                                     Dim cell As NanoXLSX.Cell = WSs.Cells($"{ColumnSelect(CIndex)}{StartRow}")
                                     ' Commas inside a value become ";" so they do not split the
                                     ' line into extra fields.
-                                    linha &= $"{New String(","c, CIndex - linha.Count(Function(Car) Car = ","c))}{CObj(cell.Value).ToString.Replace(",", ";")}"
+                                    linha &= $"{New String(","c, CIndex - linha.Count(Function(Car) Car = ","c))}{cell.Value.ToString.Replace(",", ";")}"
                                 Catch ex As Exception
                                     Debug.WriteLine(ex)
                                 End Try
