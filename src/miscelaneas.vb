@@ -11,13 +11,13 @@ Public Module Miscelaneas
     ''' <param name="Join">Será aguardado até que seja finalizada a tarefa?</param><returns></returns>
     Public Function SalvarEx(ByVal SeguidoresLst As ListView, Optional Join As Boolean = False, Optional NomePadrão As String = "") As Boolean
         Try
-            Dim TTD As New Thread(Sub() SalvarExT(SeguidoresLst, NomePadrão))
+            Dim Tarefa As New Thread(Sub() SalvarExT(SeguidoresLst, NomePadrão))
             ' File dialogs need a single-threaded apartment, so the dialog runs on its own STA
             ' thread.
-            TTD.SetApartmentState(ApartmentState.STA)
-            TTD.Start()
+            Tarefa.SetApartmentState(ApartmentState.STA)
+            Tarefa.Start()
             If Join Then
-                TTD.Join()
+                Tarefa.Join()
             End If
             ' True only means the thread started. A cancelled dialog still returns True, even with
             ' Join.
@@ -93,11 +93,11 @@ Public Module Miscelaneas
                     SB.AppendLine()
                 Next
                 Try
-                    Dim TTD As New Thread(Sub() SalvarCSVT(SB, NomePadrão))
-                    TTD.SetApartmentState(ApartmentState.STA)
-                    TTD.Start()
+                    Dim Tarefa As New Thread(Sub() SalvarCSVT(SB, NomePadrão))
+                    Tarefa.SetApartmentState(ApartmentState.STA)
+                    Tarefa.Start()
                     If Join Then
-                        TTD.Join()
+                        Tarefa.Join()
                     End If
                 Catch ex As Exception
                     MsgBox($"Erro ao salvar: {ex.Message}")
@@ -155,11 +155,11 @@ Public Module Miscelaneas
         ' Split of an empty string gives a one-element array holding "", so a cancelled dialog
         ' returns {""}, not an empty array.
         Import = Split("", "|")
-        Dim TTD As New Thread(AddressOf ImportarArquivosT)
-        TTD.SetApartmentState(ApartmentState.STA)
-        TTD.Start()
+        Dim Tarefa As New Thread(AddressOf ImportarArquivosT)
+        Tarefa.SetApartmentState(ApartmentState.STA)
+        Tarefa.Start()
         ' Always waits, so this call blocks until the dialog closes and the files are read.
-        TTD.Join()
+        Tarefa.Join()
         ' The worker's exception is cleared before it is rethrown on the caller's thread, so the
         ' next import does not throw it again.
         If Not IsNothing(ExImp) Then
